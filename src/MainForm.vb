@@ -203,7 +203,7 @@ Friend Class MainForm
     ''' Handles one received block according to messmode. It decodes the block into DataPos and
     ''' DataMess, then advances the state machine.
     ''' </summary>
-    Private Sub MSComm1_OnComm()
+    Private Sub MSComm1_OnComm() Handles MSComm1.OnComm
         Dim ev As Short
         Dim eintyp As Integer
         Dim bytin As Byte

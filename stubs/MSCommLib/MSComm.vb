@@ -126,6 +126,7 @@ Public Class MSComm
         Do While offen
             anz = leser.Read(block, 0, block.Length)
             SyncLock puffer
+                If anz > 0 Then gemeldet = False
                 For i As Integer = 0 To anz - 1
                     ' Was über InBufferSize hinausgeht, geht verloren
                     If puffer.Count < InBufferSize Then puffer.Add(block(i)) Else ueberlauf = True
@@ -140,15 +141,11 @@ Public Class MSComm
             ereignis = CommEventConstants.comEventRxOver
             RaiseEvent OnComm()
         End If
-        ' Einmal melden, sobald InBufferCount RThreshold erreicht; RThreshold 0 meldet nie
-        If RThreshold > 0 AndAlso InBufferCount >= RThreshold Then
-            If Not gemeldet Then
-                gemeldet = True
-                ereignis = OnCommConstants.comEvReceive
-                RaiseEvent OnComm()
-            End If
-        Else
-            gemeldet = False
+        ' Einmal melden, wenn nach neuen Zeichen InBufferCount RThreshold erreicht; RThreshold 0 meldet nie
+        If RThreshold > 0 AndAlso InBufferCount >= RThreshold AndAlso Not gemeldet Then
+            gemeldet = True
+            ereignis = OnCommConstants.comEvReceive
+            RaiseEvent OnComm()
         End If
     End Sub
 End Class

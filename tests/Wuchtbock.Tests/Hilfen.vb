@@ -148,10 +148,13 @@ Friend Class Ende
         schreiber = New FileStream("stand", FileMode.Open, FileAccess.Write, FileShare.ReadWrite, 1)
     End Sub
 
-    ' Das nächste Byte vom Programm, -1 nach 0,1 s ohne
+    ' Das nächste Byte vom Programm, -1 nach 2 s ohne
     Function Empfangen() As Integer
         Dim b(0) As Byte
-        Return If(leser.Read(b, 0, 1) = 1, b(0), -1)
+        For i As Integer = 1 To 20
+            If leser.Read(b, 0, 1) = 1 Then Return b(0)
+        Next
+        Return -1
     End Function
 
     Sub Senden(ByVal bytes() As Byte)

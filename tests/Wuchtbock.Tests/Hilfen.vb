@@ -18,6 +18,8 @@ Imports Xunit
 Friend Module Hilfen
     Public Const KS1 As Double = 241
     Public Const KS2 As Double = 229
+    Public Const START As Integer = 0
+    Public Const STOPP As Integer = 255
 
     ''' <summary>
     ''' Startet MainForm wie das Programm, mit stand ein socat-Paar COM0/stand, kal als Inhalt von
@@ -77,6 +79,26 @@ Friend Module Hilfen
         If f.C_COMPorts.Items.Count = 1 Then f.C_COMPorts.Items.Add("COM0")
         f.C_COMPorts.SelectedIndex = 1
         f.B_Connect.PerformClick()
+    End Sub
+
+    ''' <summary>
+    ''' Verbinden, OK mit dem Durchmesser, dann "Starten" und OK (Leerlauf, Zustand 4) oder
+    ''' "Überspringen" und OK (Radmessung, Zustand 9): das Programm sendet START.
+    ''' </summary>
+    Sub LaufStarten(ByVal f As MainForm, ByVal e As Ende, ByVal zustand As Integer)
+        Verbinden(f)
+        f.B_Pos.PerformClick()
+        If zustand = 4 Then f.B_Pos.PerformClick() Else f.B_Neg.PerformClick()
+        f.B_Pos.PerformClick()
+        Assert.Equal(zustand, Hilfen.Zustand(f))
+        Assert.Equal(START, e.Empfangen())
+    End Sub
+
+    ' Der Stand liefert einen Block; das Programm kommt in den Folgezustand und sendet STOPP
+    Sub Liefern(ByVal f As MainForm, ByVal e As Ende, ByVal block() As Byte, ByVal folgezustand As Integer)
+        e.Senden(block)
+        Warten(Function() Zustand(f) = folgezustand)
+        Assert.Equal(STOPP, e.Empfangen())
     End Sub
 
     ''' <summary>

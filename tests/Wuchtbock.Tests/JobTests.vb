@@ -7,8 +7,6 @@ Imports Xunit
 ''' Ein kurzer Test je Job aus shared/jobs.md, durch MainForm wie das Programm es zusammenfügt.
 ''' </summary>
 Public Class JobTests
-    Private Const START As Integer = 0
-    Private Const STOPP As Integer = 255
     <Fact> Sub J1_Start()
         MitForm(False, Nothing, {},
             Sub(f, e, d)
@@ -77,20 +75,12 @@ Public Class JobTests
     <Fact> Sub J5_Kalibrieren()
         MitForm(True, Nothing, {"42,0", "10,0"},
             Sub(f, e, d)
-                Verbinden(f)
-                f.B_Pos.PerformClick()
-                f.B_Pos.PerformClick()
-                f.B_Pos.PerformClick()
-                Assert.Equal(START, e.Empfangen())
-                e.Senden(Block(320, 0, 0, 0, 0))
-                Warten(Function() Zustand(f) = 5)
-                Assert.Equal(STOPP, e.Empfangen())
+                LaufStarten(f, e, 4)
+                Liefern(f, e, Block(320, 0, 0, 0, 0), 5)
                 ' Zusatzgewicht auflegen
                 f.B_Pos.PerformClick()
                 Assert.Equal(START, e.Empfangen())
-                e.Senden(Block(320, 0, 0, 0, 10))
-                Warten(Function() Zustand(f) = 7)
-                Assert.Equal(STOPP, e.Empfangen())
+                Liefern(f, e, Block(320, 0, 0, 0, 10), 7)
                 Assert.Contains("Ermittelte Werte sind 241,0 und 229,0.", f.T_Anweisung.Text)
                 Assert.NotNull(f.P_S1.Image)
                 Assert.Equal({"Wuchtbock Kalibrierungsfile", "241", "229"}, File.ReadAllLines("Wuchtbock.kal"))
@@ -100,15 +90,8 @@ Public Class JobTests
     <Fact> Sub J6_Rad_messen()
         MitForm(True, Nothing, {"42,0"},
             Sub(f, e, d)
-                Verbinden(f)
-                f.B_Pos.PerformClick()
-                f.B_Neg.PerformClick()
-                f.B_Pos.PerformClick()
-                Assert.Equal(9, Zustand(f))
-                Assert.Equal(START, e.Empfangen())
-                e.Senden(Block(800, 1.5, 12, 30, 0))
-                Warten(Function() Zustand(f) = 10)
-                Assert.Equal(STOPP, e.Empfangen())
+                LaufStarten(f, e, 9)
+                Liefern(f, e, Block(800, 1.5, 12, 30, 0), 10)
                 Assert.InRange(CDbl(f.L_Gramm.Text), 11.4, 12.6)
                 Assert.InRange(CDbl(f.L_Grad.Text), 205, 215)
                 Assert.Equal({"Ladefehler"}, d.Meldungen)
@@ -118,11 +101,7 @@ Public Class JobTests
     <Fact> Sub J7_Abbrechen_Ueberspringen_Trennen_Schliessen()
         MitForm(True, Nothing, {"42,0"},
             Sub(f, e, d)
-                Verbinden(f)
-                f.B_Pos.PerformClick()
-                f.B_Pos.PerformClick()
-                f.B_Pos.PerformClick()
-                Assert.Equal(START, e.Empfangen())
+                LaufStarten(f, e, 4)
                 f.B_Pos.PerformClick()
                 Assert.Equal(3, Zustand(f))
                 Assert.Equal(STOPP, e.Empfangen())

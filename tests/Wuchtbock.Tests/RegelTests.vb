@@ -11,10 +11,7 @@ Public Class RegelTests
     <Fact> Sub Dekoder_Einzelbytes_Frames_Synchronisationsfehler()
         MitForm(True, Nothing, {"42,0"},
             Sub(f, e, d)
-                Verbinden(f)
-                f.B_Pos.PerformClick()
-                f.B_Pos.PerformClick()
-                f.B_Pos.PerformClick()
+                LaufStarten(f, e, 4)
                 ' Frame, Einzelbyte, Frame mit fehlendem Hochbit an Byte 4, Rest Einzelbytes 0
                 Dim b(3199) As Byte
                 Dim anfang() As Byte = {133, 1, 2, 134, 3, 4, 135, 5, 6, 9, 129, 0, 0, 2, 0, 0, 131, 0, 0}
@@ -41,10 +38,7 @@ Public Class RegelTests
     <Fact> Sub Pufferueberlauf_meldet_RxOver()
         MitForm(True, Nothing, {"42,0"},
             Sub(f, e, d)
-                Verbinden(f)
-                f.B_Pos.PerformClick()
-                f.B_Neg.PerformClick()
-                f.B_Pos.PerformClick()
+                LaufStarten(f, e, 9)
                 ' Mehr als InBufferSize (8100), bevor das Programm Nachrichten verarbeitet
                 e.Senden(Block(820, 1.5, 12, 30, 0))
                 Thread.Sleep(500)
@@ -101,9 +95,7 @@ Public Class RegelTests
                 For Each klicks As Windows.Forms.Button() In {({f.B_Neg}), ({f.B_Pos, f.B_Neg}), ({f.B_Pos, f.B_Pos, f.B_Pos, f.B_Pos})}
                     f.B_Pos.PerformClick()
                     Assert.Equal(START, e.Empfangen())
-                    e.Senden(Block(800, 1.5, 12, 30, 0))
-                    Warten(Function() Zustand(f) = 10)
-                    Assert.Equal(STOPP, e.Empfangen())
+                    Liefern(f, e, Block(800, 1.5, 12, 30, 0), 10)
                     For Each knopf As Windows.Forms.Button In klicks
                         knopf.PerformClick()
                     Next
@@ -117,17 +109,13 @@ Public Class RegelTests
     <Fact> Sub Ungueltiger_Durchmesser_und_ungueltiges_Gewicht()
         MitForm(True, Nothing, {"abc", "x"},
             Sub(f, e, d)
-                Verbinden(f)
-                f.B_Pos.PerformClick()
+                LaufStarten(f, e, 4)
                 Assert.Equal(0.21, Feld(f, "RadRadius"), 9)
                 Assert.Contains("Ungültige Eingabe. Es werden 42cm angenommen.", d.Meldungen)
+                Liefern(f, e, Block(320, 0, 0, 0, 0), 5)
                 f.B_Pos.PerformClick()
-                f.B_Pos.PerformClick()
-                e.Senden(Block(320, 0, 0, 0, 0))
-                Warten(Function() Zustand(f) = 5)
-                f.B_Pos.PerformClick()
-                e.Senden(Block(320, 0, 0, 0, 10))
-                Warten(Function() Zustand(f) = 7)
+                Assert.Equal(START, e.Empfangen())
+                Liefern(f, e, Block(320, 0, 0, 0, 10), 7)
                 Assert.Contains("Ungültige Eingabe. Es werden 10g angenommen.", d.Meldungen)
                 Assert.Equal(241.0, Feld(f, "KalibS1"))
             End Sub)
@@ -145,7 +133,4 @@ Public Class RegelTests
                 End Sub)
         Next
     End Sub
-
-    Private Const START As Integer = 0
-    Private Const STOPP As Integer = 255
 End Class

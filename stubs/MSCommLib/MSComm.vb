@@ -58,7 +58,6 @@ Public Class MSComm
             Return offen
         End Get
         Set(ByVal value As Boolean)
-            If value = offen Then Return
             If value Then
                 Oeffnen()
             Else

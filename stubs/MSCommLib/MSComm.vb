@@ -112,7 +112,6 @@ Public Class MSComm
             puffer.Clear()
         End SyncLock
         ueberlauf = False
-        gemeldet = False
         offen = True
         empfaenger = New Thread(AddressOf Empfangen) With {.IsBackground = True}
         empfaenger.Start()

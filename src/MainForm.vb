@@ -165,6 +165,8 @@ Friend Class MainForm
             End If
             ' Restarts the workflow after connecting or loading.
             MacheZustand(START)
+            ' Ohne geladene Daten gibt es nichts auszuwerten: wieder trennen
+            If C_COMPorts.Text = FILE AndAlso (DataPos Is Nothing OrElse DataPos.Length = 0 OrElse DataMess.Length = 0) Then B_Connect_Click(eventSender, eventArgs)
         Else
             C_COMPorts.Enabled = True
             B_Connect.Text = CONNECT
@@ -459,7 +461,7 @@ Friend Class MainForm
                     Zeile = inp.ReadLine() ' 1. datensatz
 
                     Do While Zeile <> "Messsensoren"
-                        DataPos(DataPos.Length - 1) = CType(Zeile, Byte)
+                        DataPos(DataPos.Length - 1) = Byte.Parse(Zeile)
                         ReDim Preserve DataPos(DataPos.Length)
 
                         Zeile = inp.ReadLine() ' nächster datensatz
@@ -490,6 +492,7 @@ Friend Class MainForm
                 MsgBox("Lesefehler", MsgBoxStyle.Critical + MsgBoxStyle.OkCancel Or _
                     MsgBoxStyle.DefaultButton1, "Fehler")
                 inp.Close()
+                Erase DataPos, DataMess ' keine halb gelesenen Daten
                 Exit Sub
             End Try
         End If

@@ -197,7 +197,8 @@ End Class
 
 ''' <summary>
 ''' Beantwortet jede Box auf dem UI-Thread wie ein Benutzer: MsgBox mit OK (ihr Text kommt in
-''' Meldungen), InputBox und Dateidialoge mit der nächsten Eingabe und OK, Save oder Open.
+''' Meldungen), InputBox und Dateidialoge mit der nächsten Eingabe und OK, Save oder Open; die
+''' Eingabe Nothing bricht mit Cancel ab.
 ''' </summary>
 Friend Class Dialoge
     Implements IDisposable
@@ -219,16 +220,26 @@ Friend Class Dialoge
         For Each box As Form In Application.OpenForms.Cast(Of Form)().ToList()
             If TypeOf box Is MainForm OrElse Not box.Visible OrElse Not erledigt.Add(box) Then Continue For
             Dim text As FieldInfo = box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+            Dim knoepfe() As String = {"OK", "Save", "Open"}
             If text IsNot Nothing Then
                 Meldungen.Add(text.GetValue(box))
+            ElseIf Eingaben.Count > 0 AndAlso Eingaben.Peek() Is Nothing Then
+                Eingaben.Dequeue()
+                knoepfe = {"Cancel"}
             ElseIf Eingaben.Count > 0 Then
                 ' InputBox: das Textfeld; Dateidialog: das Namensfeld, mit vollem Pfad
                 Dim feld As Control = box.Controls.Cast(Of Control)().First(Function(c) TypeOf c Is TextBox Or (c.GetType() Is GetType(ComboBox) AndAlso CType(c, ComboBox).DropDownStyle = ComboBoxStyle.DropDown))
                 feld.Text = If(TypeOf feld Is ComboBox, Path.GetFullPath(Eingaben.Peek()), Eingaben.Peek())
                 Eingaben.Dequeue()
             End If
-            ' Erst nach diesem Tick klicken, damit eine Box, die der Klick öffnet, auch beantwortet wird
-            box.BeginInvoke(New Action(AddressOf box.Controls.OfType(Of Button)().First(Function(b) b.Text = "OK" Or b.Text = "Save" Or b.Text = "Open").PerformClick))
+            ' Erst nach diesem Tick klicken, damit eine Box, die der Klick öffnet, auch beantwortet wird;
+            ' danach ist sie erledigt, auch wenn sie ohne Tick dazwischen wiederkommt
+            Dim knopf As Button = box.Controls.OfType(Of Button)().First(Function(b) knoepfe.Contains(b.Text))
+            Dim fenster As Form = box
+            box.BeginInvoke(New Action(Sub()
+                                           knopf.PerformClick()
+                                           erledigt.Remove(fenster)
+                                       End Sub))
         Next
     End Sub
 

@@ -67,6 +67,22 @@ Public Class RegelTests
             End Sub)
     End Sub
 
+    <Fact> Sub Datei_abgebrochen_unlesbar_leer()
+        ' Nichts geladen: wieder getrennt, OK bleibt aus, statt einer Auswertung ohne Daten
+        MitForm(False, Nothing, {Nothing, "kurz.kwd", "leer.kwd"},
+            Sub(f, e, d)
+                File.WriteAllLines("kurz.kwd", {"1.0:KWD Test", "241", "229", "Positionssensor", "64"})
+                File.WriteAllLines("leer.kwd", {"1.0:KWD Test", "241", "229", "Positionssensor", "Messsensoren", "End"})
+                For i As Integer = 1 To 3
+                    DateiAuswerten(f)
+                    Assert.Equal(0, Zustand(f))
+                    Assert.Equal("Connect", f.B_Connect.Text)
+                    Assert.False(f.B_Pos.Enabled)
+                Next
+                Assert.Equal({"Ladefehler", "Lesefehler"}, d.Meldungen)
+            End Sub)
+    End Sub
+
     <Fact> Sub Zustaende_ohne_Port()
         MitForm(False, Nothing, {"mess.kwd", "42,0", "42,0"},
             Sub(f, e, d)

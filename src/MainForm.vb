@@ -1094,6 +1094,7 @@ Friend Class MainForm
             End With
         End Using
 
+        If P_Pos.Image IsNot Nothing Then P_Pos.Image.Dispose() ' altes Bild freigeben
         P_Pos.Image = bild
 
         ' Displays Effektivsensor 1
@@ -1206,6 +1207,7 @@ Friend Class MainForm
             End With
         End Using
 
+        If P_S1.Image IsNot Nothing Then P_S1.Image.Dispose() ' altes Bild freigeben
         P_S1.Image = bitti
 
         ' Displays Effektivsensor2
@@ -1307,7 +1309,9 @@ Friend Class MainForm
                 Next
             End With
         End Using
+        pen.Dispose()
 
+        If P_S2.Image IsNot Nothing Then P_S2.Image.Dispose() ' altes Bild freigeben
         P_S2.Image = biline
 
         '--- Ergebnisverarbeitungen ---

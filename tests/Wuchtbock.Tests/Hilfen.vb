@@ -235,10 +235,9 @@ Friend Class Dialoge
             ' Erst nach diesem Tick klicken, damit eine Box, die der Klick öffnet, auch beantwortet wird;
             ' danach ist sie erledigt, auch wenn sie ohne Tick dazwischen wiederkommt
             Dim knopf As Button = box.Controls.OfType(Of Button)().First(Function(b) knoepfe.Contains(b.Text))
-            Dim fenster As Form = box
             box.BeginInvoke(New Action(Sub()
                                            knopf.PerformClick()
-                                           erledigt.Remove(fenster)
+                                           erledigt.Remove(box)
                                        End Sub))
         Next
     End Sub

@@ -919,11 +919,11 @@ Friend Class MainForm
 
                 ' Messkurve zeichnen
                 pen.Color = Color.GreenYellow
-                lx = 1
+                lx = RANDL
                 ly = hnull - DataMess(0).Sensor1 * hfak
                 For i = 1 To DataMess.Length - 1
-                    ' x runs from 1 to Width - 1 across the whole record.
-                    x = CInt(Math.Round(i / DataMess.Length * (P_S1.Width - 1 - 1), 0)) + 1
+                    ' x runs from RANDL to Width - RANDR across the whole record.
+                    x = CInt(Math.Round(i / DataMess.Length * (P_S1.Width - RANDL - RANDR), 0)) + RANDL
                     y = hnull - DataMess(i).Sensor1 * hfak
                     .DrawLine(pen, lx, ly, x, y)
                     lx = x
@@ -934,12 +934,12 @@ Friend Class MainForm
                 pen.Color = Color.Red
                 ' The red lines show the empty-run level left of kindex and the test-weight level
                 ' from kindex on.
-                x = CInt(Math.Round((kindex - 1) / DataMess.Length * (P_S1.Width - 1 - 1), 0)) + 1
+                x = CInt(Math.Round((kindex - 1) / DataMess.Length * (P_S1.Width - RANDL - RANDR), 0)) + RANDL
                 y = hnull - LeerS1 * hfak
                 .DrawLine(pen, 0, y, x, y)
 
                 ' Markierung der zusatzgewichtbehafteten Zone
-                x = CInt(Math.Round(kindex / DataMess.Length * (P_S1.Width - 1 - 1), 0)) + 1
+                x = CInt(Math.Round(kindex / DataMess.Length * (P_S1.Width - RANDL - RANDR), 0)) + RANDL
                 y = hnull - KalibS1 * hfak
                 .DrawLine(pen, x, y, P_S1.Width, y)
 
@@ -976,10 +976,10 @@ Friend Class MainForm
 
                 ' Messkurve zeichnen
                 pen.Color = Color.GreenYellow
-                lx = 1
+                lx = RANDL
                 ly = hnull - DataMess(0).Sensor2 * hfak
                 For i = 1 To DataMess.Length - 1
-                    x = CInt(Math.Round(i / DataMess.Length * (P_S2.Width - 1 - 1), 0)) + 1
+                    x = CInt(Math.Round(i / DataMess.Length * (P_S2.Width - RANDL - RANDR), 0)) + RANDL
                     y = hnull - DataMess(i).Sensor2 * hfak
                     .DrawLine(pen, lx, ly, x, y)
                     lx = x
@@ -987,12 +987,12 @@ Friend Class MainForm
                 Next
                 ' Markierung der zusatzgewichtfreien Zone
                 pen.Color = Color.Red
-                x = CInt(Math.Round((kindex - 1) / DataMess.Length * (P_S2.Width - 1 - 1), 0)) + 1
+                x = CInt(Math.Round((kindex - 1) / DataMess.Length * (P_S2.Width - RANDL - RANDR), 0)) + RANDL
                 y = hnull - LeerS2 * hfak
                 .DrawLine(pen, 0, y, x, y)
 
                 ' Markierung der zusatzgewichtbehafteten Zone
-                x = CInt(Math.Round(kindex / DataMess.Length * (P_S2.Width - 1 - 1), 0)) + 1
+                x = CInt(Math.Round(kindex / DataMess.Length * (P_S2.Width - RANDL - RANDR), 0)) + RANDL
                 y = hnull - KalibS2 * hfak
                 .DrawLine(pen, x, y, P_S2.Width, y)
             End With
@@ -1074,10 +1074,10 @@ Friend Class MainForm
 
                 ' Messkurve zeichnen
                 pen = New Pen(Color.GreenYellow, 1)
-                lx = 1
+                lx = RANDL
                 ly = hnull - DataPos(0) * hfak
                 For i = 1 To DataPos.Length - 1
-                    x = CInt(Math.Round(i / DataPos.Length * (P_Pos.Width - 1 - 1), 0)) + 1
+                    x = CInt(Math.Round(i / DataPos.Length * (P_Pos.Width - RANDL - RANDR), 0)) + RANDL
                     y = hnull - DataPos(i) * hfak
                     .DrawLine(pen, lx, ly, x, y)
                     lx = x
@@ -1087,7 +1087,7 @@ Friend Class MainForm
                 ' Nulldurchgaenge markieren
                 pen.Color = Color.Red
                 For i = 0 To posnull.Length - 1
-                    x = CInt(Math.Round(posnull(i) / DataPos.Length * (P_Pos.Width - 1 - 1), 0)) + 1
+                    x = CInt(Math.Round(posnull(i) / DataPos.Length * (P_Pos.Width - RANDL - RANDR), 0)) + RANDL
                     .DrawLine(pen, x, 0, x, P_Pos.Height - 1)
                 Next
 
@@ -1149,12 +1149,12 @@ Friend Class MainForm
 
                 ' Messkurve zeichnen
                 pen.Color = Color.GreenYellow
-                lx = 1
+                lx = RANDL
                 ly = hnull - DataMess(0).Sensor1 * hfak
                 For i = 1 To DataMess.Length - 1
                     ' Sensor samples are placed by their position index, so all three plots share
                     ' one horizontal scale.
-                    x = CInt(Math.Round(DataMess(i).Index / DataPos.Length * (P_S1.Width - 1 - 1), 0)) + 1
+                    x = CInt(Math.Round(DataMess(i).Index / DataPos.Length * (P_S1.Width - RANDL - RANDR), 0)) + RANDL
                     y = hnull - DataMess(i).Sensor1 * hfak
                     .DrawLine(pen, lx, ly, x, y)
                     lx = x
@@ -1163,10 +1163,10 @@ Friend Class MainForm
 
                 ' Filterkurve zeichnen Blau
                 pen.Color = Color.Blue
-                lx = 1
+                lx = RANDL
                 ly = hnull - zweipeaks(0)(0) * hfak
                 For i = 1 To DataMess.Length - 1
-                    x = CInt(Math.Round(DataMess(i).Index / DataPos.Length * (P_S1.Width - 1 - 1), 0)) + 1
+                    x = CInt(Math.Round(DataMess(i).Index / DataPos.Length * (P_S1.Width - RANDL - RANDR), 0)) + RANDL
                     y = hnull - zweipeaks(0)(i) * hfak
                     .DrawLine(pen, lx, ly, x, y)
                     lx = x
@@ -1174,9 +1174,9 @@ Friend Class MainForm
                 Next
 
                 ' Nullwert markieren
-                lx = CInt(Math.Round(DataMess(nullwert).Index / DataPos.Length * (P_S1.Width - 1 - 1), 0)) + 1
+                lx = CInt(Math.Round(DataMess(nullwert).Index / DataPos.Length * (P_S1.Width - RANDL - RANDR), 0)) + RANDL
                 .DrawLine(pen, lx, 0, lx, P_S1.Height - 1)
-                x = CInt(Math.Round(DataMess(max).Index / DataPos.Length * (P_S1.Width - 1 - 1), 0)) + 1
+                x = CInt(Math.Round(DataMess(max).Index / DataPos.Length * (P_S1.Width - RANDL - RANDR), 0)) + RANDL
                 .DrawLine(pen, x, 0, x, P_S1.Height - 1)
                 y = hnull - quadsum * hfak
                 .DrawLine(pen, lx, y, x, y)
@@ -1184,18 +1184,18 @@ Friend Class MainForm
                 ' Nulldurchgaenge markieren
                 pen.Color = Color.Red
                 For i = 0 To nullwerte.Length - 1
-                    x = CInt(Math.Round(GetPosIndexFromMessIndex(nullwerte(i)) / DataPos.Length * (P_S1.Width - 1 - 1), 0)) + 1
+                    x = CInt(Math.Round(GetPosIndexFromMessIndex(nullwerte(i)) / DataPos.Length * (P_S1.Width - RANDL - RANDR), 0)) + RANDL
                     .DrawLine(pen, x, 0, x, P_S1.Height - 1)
                 Next
 
                 ' Perioden abtragen
                 For i = 0 To periods.Length - 1
-                    lx = CInt(Math.Round(GetPosIndexFromMessIndex(periods(i).start) / DataPos.Length * (P_S1.Width - 1 - 1), 0)) + 1
+                    lx = CInt(Math.Round(GetPosIndexFromMessIndex(periods(i).start) / DataPos.Length * (P_S1.Width - RANDL - RANDR), 0)) + RANDL
                     ly = hnull - quadsum * hfak ' wo?
                     ' The fitted sines are drawn in position-index units, converted from
                     ' fractional record indexes.
                     For t = GetPosIndexFromMessIndex(periods(i).start + 1) To GetPosIndexFromMessIndex(periods(i).ende)
-                        x = CInt(Math.Round(t / DataPos.Length * (P_S1.Width - 1 - 1), 0)) + 1
+                        x = CInt(Math.Round(t / DataPos.Length * (P_S1.Width - RANDL - RANDR), 0)) + RANDL
                         y = hnull - SinusWert(periods(i).Amplitude, t, GetPosIndexFromMessIndex(periods(i).start), GetPosIndexFromMessIndex(periods(i).ende), quadsum) * hfak
                         .DrawLine(pen, lx, ly, x, y)
                         lx = x
@@ -1258,10 +1258,10 @@ Friend Class MainForm
 
                 ' Messkurve zeichnen
                 pen.Color = Color.GreenYellow
-                lx = 1
+                lx = RANDL
                 ly = hnull - DataMess(0).Sensor2 * hfak
                 For i = 1 To DataMess.Length - 1
-                    x = CInt(Math.Round(DataMess(i).Index / DataPos.Length * (P_S2.Width - 1 - 1), 0)) + 1
+                    x = CInt(Math.Round(DataMess(i).Index / DataPos.Length * (P_S2.Width - RANDL - RANDR), 0)) + RANDL
                     y = hnull - DataMess(i).Sensor2 * hfak
                     .DrawLine(pen, lx, ly, x, y)
                     lx = x
@@ -1270,10 +1270,10 @@ Friend Class MainForm
 
                 ' Filterkurve zeichnen Blau
                 pen.Color = Color.Blue
-                lx = 1
+                lx = RANDL
                 ly = hnull - zweipeaks(1)(0) * hfak
                 For i = 1 To DataMess.Length - 1
-                    x = CInt(Math.Round(DataMess(i).Index / DataPos.Length * (P_S2.Width - 1 - 1), 0)) + 1
+                    x = CInt(Math.Round(DataMess(i).Index / DataPos.Length * (P_S2.Width - RANDL - RANDR), 0)) + RANDL
                     y = hnull - zweipeaks(1)(i) * hfak
                     .DrawLine(pen, lx, ly, x, y)
                     lx = x
@@ -1281,9 +1281,9 @@ Friend Class MainForm
                 Next
 
                 ' Nullwert markieren
-                lx = CInt(Math.Round(DataMess(nullwert).Index / DataPos.Length * (P_S2.Width - 1 - 1), 0)) + 1
+                lx = CInt(Math.Round(DataMess(nullwert).Index / DataPos.Length * (P_S2.Width - RANDL - RANDR), 0)) + RANDL
                 .DrawLine(pen, lx, 0, lx, P_S2.Height - 1)
-                x = CInt(Math.Round(DataMess(max).Index / DataPos.Length * (P_S2.Width - 1 - 1), 0)) + 1
+                x = CInt(Math.Round(DataMess(max).Index / DataPos.Length * (P_S2.Width - RANDL - RANDR), 0)) + RANDL
                 .DrawLine(pen, x, 0, x, P_S2.Height - 1)
                 y = hnull - quadsum * hfak
                 .DrawLine(pen, lx, y, x, y)
@@ -1291,16 +1291,16 @@ Friend Class MainForm
                 ' Nulldurchgaenge markieren
                 pen.Color = Color.Red
                 For i = 0 To nullwerte.Length - 1
-                    x = CInt(Math.Round(GetPosIndexFromMessIndex(nullwerte(i)) / DataPos.Length * (P_S2.Width - 1 - 1), 0)) + 1
+                    x = CInt(Math.Round(GetPosIndexFromMessIndex(nullwerte(i)) / DataPos.Length * (P_S2.Width - RANDL - RANDR), 0)) + RANDL
                     .DrawLine(pen, x, 0, x, P_S2.Height - 1)
                 Next
 
                 ' Perioden abtragen
                 For i = 0 To periods2.Length - 1
-                    lx = CInt(Math.Round(GetPosIndexFromMessIndex(periods2(i).start) / DataPos.Length * (P_S2.Width - 1 - 1), 0)) + 1
+                    lx = CInt(Math.Round(GetPosIndexFromMessIndex(periods2(i).start) / DataPos.Length * (P_S2.Width - RANDL - RANDR), 0)) + RANDL
                     ly = hnull - quadsum * hfak ' wo?
                     For t = GetPosIndexFromMessIndex(periods2(i).start + 1) To GetPosIndexFromMessIndex(periods2(i).ende)
-                        x = CInt(Math.Round(t / DataPos.Length * (P_S2.Width - 1 - 1), 0)) + 1
+                        x = CInt(Math.Round(t / DataPos.Length * (P_S2.Width - RANDL - RANDR), 0)) + RANDL
                         y = hnull - SinusWert(periods2(i).Amplitude, t, GetPosIndexFromMessIndex(periods2(i).start), GetPosIndexFromMessIndex(periods2(i).ende), quadsum) * hfak
                         .DrawLine(pen, lx, ly, x, y)
                         lx = x
@@ -1461,10 +1461,10 @@ Friend Class MainForm
 
                 ' Messkurve zeichnen
                 pen = New Pen(Color.GreenYellow, 1)
-                lx = 1
+                lx = RANDL
                 ly = hnull - DataPos(0) * hfak
                 For i = 1 To DataPos.Length - 1
-                    x = CInt(Math.Round(i / DataPos.Length * (P_Pos.Width - 1 - 1), 0)) + 1
+                    x = CInt(Math.Round(i / DataPos.Length * (P_Pos.Width - RANDL - RANDR), 0)) + RANDL
                     y = hnull - DataPos(i) * hfak
                     .DrawLine(pen, lx, ly, x, y)
                     lx = x
@@ -1504,10 +1504,10 @@ Friend Class MainForm
 
                 ' Messkurve zeichnen
                 pen.Color = Color.GreenYellow
-                lx = 1
+                lx = RANDL
                 ly = hnull - DataMess(0).Sensor1 * hfak
                 For i = 1 To DataMess.Length - 1
-                    x = CInt(Math.Round(DataMess(i).Index / DataPos.Length * (P_S1.Width - 1 - 1), 0)) + 1
+                    x = CInt(Math.Round(DataMess(i).Index / DataPos.Length * (P_S1.Width - RANDL - RANDR), 0)) + RANDL
                     y = hnull - DataMess(i).Sensor1 * hfak
                     .DrawLine(pen, lx, ly, x, y)
                     lx = x
@@ -1547,10 +1547,10 @@ Friend Class MainForm
 
                 ' Messkurve zeichnen
                 pen.Color = Color.GreenYellow
-                lx = 1
+                lx = RANDL
                 ly = hnull - DataMess(0).Sensor2 * hfak
                 For i = 1 To DataMess.Length - 1
-                    x = CInt(Math.Round(DataMess(i).Index / DataPos.Length * (P_S2.Width - 1 - 1), 0)) + 1
+                    x = CInt(Math.Round(DataMess(i).Index / DataPos.Length * (P_S2.Width - RANDL - RANDR), 0)) + RANDL
                     y = hnull - DataMess(i).Sensor2 * hfak
                     .DrawLine(pen, lx, ly, x, y)
                     lx = x

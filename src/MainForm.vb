@@ -741,7 +741,7 @@ Friend Class MainForm
                 B_Pos.Text = "OK"
                 nextpos = 9
                 B_Neg.Text = "Abbrechen"
-                nextneg = 0
+                nextneg = START
 
                 If Timer_TUpdate.Enabled Then MSComm1_SendByte(STOPP)
                 Timer_TUpdate.Enabled = False
@@ -776,7 +776,7 @@ Friend Class MainForm
                 If connected Then
                     nextneg = 8
                 Else
-                    nextneg = 0
+                    nextneg = START
                 End If
 
             Case 11
@@ -819,15 +819,15 @@ Friend Class MainForm
                     nextpos = 10
                 End If
                 B_Neg.Text = "Neues Rad vermessen"
-                nextneg = 0
+                nextneg = START
 
             Case Else
                 T_Anweisung.Text = "Unerlaubter Zustand"
 
                 B_Pos.Text = "Reset"
-                nextpos = 0
+                nextpos = START
                 B_Neg.Text = "Reset"
-                nextneg = 0
+                nextneg = START
         End Select
     End Sub
 

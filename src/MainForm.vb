@@ -207,7 +207,7 @@ Friend Class MainForm
     ''' </summary>
     Private Sub MSComm1_OnComm() Handles MSComm1.OnComm
         Dim ev As Short
-        Dim eintyp As Integer
+        Dim kindex As Integer
         Dim bytin As Byte
         Dim empfang As String
         Dim byta As Integer
@@ -246,10 +246,10 @@ Friend Class MainForm
                 ' with that slot alone.
                 ReDim DataPos(0) ' Vorbereitung
                 ' In calibration mode the new run is appended behind the records of the preceding
-                ' empty run, and eintyp marks where it begins. Every other mode starts a fresh
+                ' empty run, and kindex marks where it begins. Every other mode starts a fresh
                 ' array that holds just the spare slot.
                 If messmode = MMKALIB Then
-                    eintyp = DataMess.Length
+                    kindex = DataMess.Length
                     ReDim Preserve DataMess(DataMess.Length) ' Haengt neuen datensatz hinten an
                 Else
                     ReDim DataMess(0)
@@ -338,14 +338,14 @@ Friend Class MainForm
                         ' demais auslesen und abspeichern
                         acc1 = 0
                         acc2 = 0
-                        ' Only the records from eintyp onward belong to the run with the test
+                        ' Only the records from kindex onward belong to the run with the test
                         ' weight.
-                        For messzaehl = eintyp To DataMess.Length - 1
+                        For messzaehl = kindex To DataMess.Length - 1
                             acc1 += DataMess(messzaehl).Sensor1
                             acc2 += DataMess(messzaehl).Sensor2
                         Next
-                        KalibS1 = acc1 / (DataMess.Length - eintyp)
-                        KalibS2 = acc2 / (DataMess.Length - eintyp)
+                        KalibS1 = acc1 / (DataMess.Length - kindex)
+                        KalibS2 = acc2 / (DataMess.Length - kindex)
 
                         ' Gewicht ermitteln
                         inp = InputBox("Größe des Zusatzgewichts in Gramm eingeben", "Eingabe erforderlich", "10,0")
@@ -355,7 +355,7 @@ Friend Class MainForm
                         End If
 
                         ' darstellen
-                        DisplayKalib(eintyp)
+                        DisplayKalib(kindex)
 
                         ' Verarbeiten
                         zap /= 2

@@ -223,7 +223,7 @@ Friend Class MainForm
         Dim lacc2 As Integer
 
         Dim inp As String
-        Dim zap As Double
+        Dim gewicht As Double
 
         ev = MSComm1.CommEvent
         ' Komm-Event behandeln
@@ -349,8 +349,8 @@ Friend Class MainForm
 
                         ' Gewicht ermitteln
                         inp = InputBox("Größe des Zusatzgewichts in Gramm eingeben", "Eingabe erforderlich", "10,0")
-                        If Not Double.TryParse(inp, zap) Then
-                            zap = 10 ' Ersatzbetrag von 10g
+                        If Not Double.TryParse(inp, gewicht) Then
+                            gewicht = 10 ' Ersatzbetrag von 10g
                             MsgBox("Ungültige Eingabe. Es werden 10g angenommen.")
                         End If
 
@@ -358,9 +358,9 @@ Friend Class MainForm
                         DisplayKalib(kindex)
 
                         ' Verarbeiten
-                        zap /= 2
-                        KalibS1 = (KalibS1 - LeerS1) / zap
-                        KalibS2 = (KalibS2 - LeerS2) / zap
+                        gewicht /= 2
+                        KalibS1 = (KalibS1 - LeerS1) / gewicht
+                        KalibS2 = (KalibS2 - LeerS2) / gewicht
 
                         ' abspeichern?
                         SaveKalibration()

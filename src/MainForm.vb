@@ -420,7 +420,7 @@ Friend Class MainForm
     ''' "Messsensoren", followed by Index|Sensor1|Sensor2 lines.
     ''' </summary>
     Private Sub LoadData()
-        Dim ded As String = ""
+        Dim dateiname As String = ""
 
         Dim inp As IO.StreamReader
 
@@ -432,12 +432,12 @@ Friend Class MainForm
             .FilterIndex = 1
             .Title = "Wuchtbock-Daten laden" 'Fensterüberschrift
             .FileName = ""
-            If .ShowDialog = Windows.Forms.DialogResult.OK Then ded = .FileName
+            If .ShowDialog = Windows.Forms.DialogResult.OK Then dateiname = .FileName
         End With
 
-        If Len(ded) > 0 Then
+        If Len(dateiname) > 0 Then
             Try
-                inp = New IO.StreamReader(ded)
+                inp = New IO.StreamReader(dateiname)
             Catch
                 MsgBox("Ladefehler", MsgBoxStyle.Critical + MsgBoxStyle.OkCancel Or _
                     MsgBoxStyle.DefaultButton1, "Fehler")
@@ -503,7 +503,7 @@ Friend Class MainForm
     ''' evaluate it without a connected stand.
     ''' </summary>
     Private Sub SaveData()
-        Dim ded As String = ""
+        Dim dateiname As String = ""
 
         Dim x As Integer
         Dim srf As IO.FileStream
@@ -518,10 +518,10 @@ Friend Class MainForm
         If SaveFileDialog.ShowDialog = Windows.Forms.DialogResult.OK Then
 
             ' Dateiname evtl. anpassen
-            ded = SaveFileDialog.FileName
+            dateiname = SaveFileDialog.FileName
 
             ' Datei anlegen
-            srf = New IO.FileStream(ded, IO.FileMode.Create)
+            srf = New IO.FileStream(dateiname, IO.FileMode.Create)
             sw = New IO.StreamWriter(srf)
 
             ' Daten reinschreiben

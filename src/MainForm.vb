@@ -1020,7 +1020,6 @@ Friend Class MainForm
         Dim pen As Pen
 
         Dim quadsum As Double
-        Dim mengenart As Integer
         Dim nullwert As Integer
         Dim nullwerte() As Double
         Dim periods() As SinusPeriode
@@ -1117,9 +1116,7 @@ Friend Class MainForm
         hnull = hfak * max + RANDO
 
         ' Messkurve zeichnen
-        ReDim zweipeaks(0)(DataMess.Length - 1)
-        mengenart = 1
-        zweipeaks(0) = GetFilteredCurve(mengenart, filtval)
+        zweipeaks(0) = GetFilteredCurve(1, filtval)
         ' The zero-level range runs from the first extremum to the last one of the same kind, so
         ' it covers whole periods and the mean is not biased by a partial one. max is reused here
         ' as the end index of that range.
@@ -1231,9 +1228,7 @@ Friend Class MainForm
         hnull = hfak * max + RANDO
 
         ' Messkurve zeichnen
-        ReDim zweipeaks(1)(DataMess.Length - 1)
-        mengenart = 2
-        zweipeaks(1) = GetFilteredCurve(mengenart, filtval)
+        zweipeaks(1) = GetFilteredCurve(2, filtval)
         nullwert = GetFirstHighLowInFilteredS(zweipeaks(1), filtval, True)
         max = GetFirstHighLowInFilteredS(zweipeaks(1), filtval, False)
         If nullwert < max Then
@@ -1392,7 +1387,7 @@ Friend Class MainForm
 
         ' 'Gesamtwuchtgewicht und Winkel ermitteln
         delta = Math.Sqrt(radius1 ^ 2 + radius2 ^ 2 + (2 * radius1 * radius2 * Math.Cos(Math.PI * 2 * (winkel1 - winkel2) / 360))) * 1000
-        L_Gramm.Text = (delta).ToString("F1")
+        L_Gramm.Text = delta.ToString("F1")
         L_Gramm.ForeColor = Color.Black
 
         ' zeit and delta are reused here as the sine and cosine sums of that vector.
@@ -2009,13 +2004,12 @@ Friend Class MainForm
     ''' 10.5 give 30 + round(1.5) = 32.
     ''' </summary>
     Private Function GetPosIndexFromMessIndex(ByVal MessIndex As Double) As Integer
-        Dim start, ende, pos As Integer
+        Dim start, ende As Integer
         Dim delta As Double
         start = DataMess(Math.Floor(MessIndex)).Index
         ende = DataMess(Math.Ceiling(MessIndex)).Index
         delta = MessIndex - Math.Floor(MessIndex)
-        pos = start + Math.Round((ende - start) * delta)
-        Return pos
+        Return start + Math.Round((ende - start) * delta)
     End Function
 
     ''' <summary>

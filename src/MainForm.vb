@@ -1035,8 +1035,8 @@ Friend Class MainForm
         radius1 = 0
         radius2 = 0
 
-        Dim zweipeaks As Integer()()
-        ReDim zweipeaks(1)
+        Dim filterkurven As Integer()()
+        ReDim filterkurven(1)
 
         ' Half-width of the moving average: 15 samples on each side, 31 in total.
         Dim filtval As Byte = 15
@@ -1116,23 +1116,23 @@ Friend Class MainForm
         hnull = hfak * max + RANDO
 
         ' Messkurve zeichnen
-        zweipeaks(0) = GetFilteredCurve(1, filtval)
+        filterkurven(0) = GetFilteredCurve(1, filtval)
         ' The zero-level range runs from the first extremum to the last one of the same kind, so
         ' it covers whole periods and the mean is not biased by a partial one. max is reused here
         ' as the end index of that range.
-        nullwert = GetFirstHighLowInFilteredS(zweipeaks(0), filtval, True)
-        max = GetFirstHighLowInFilteredS(zweipeaks(0), filtval, False)
+        nullwert = GetFirstHighLowInFilteredS(filterkurven(0), filtval, True)
+        max = GetFirstHighLowInFilteredS(filterkurven(0), filtval, False)
         If nullwert < max Then
-            max = GetLastHighLowInFilteredS(zweipeaks(0), filtval, True)
+            max = GetLastHighLowInFilteredS(filterkurven(0), filtval, True)
         Else
             nullwert = max
-            max = GetLastHighLowInFilteredS(zweipeaks(0), filtval, False)
+            max = GetLastHighLowInFilteredS(filterkurven(0), filtval, False)
         End If
 
         ' quadsum is reused: here it is the zero level, and later it holds the sums of masses and
         ' angles.
-        quadsum = GetNullwertFromFilteredS(zweipeaks(0), nullwert, max)
-        nullwerte = GetNullDurchgaengeInFilteredS(zweipeaks(0), nullwert, max, quadsum)
+        quadsum = GetNullwertFromFilteredS(filterkurven(0), nullwert, max)
+        nullwerte = GetNullDurchgaengeInFilteredS(filterkurven(0), nullwert, max, quadsum)
 
         ' Aufteilen inPeriods
         periods = GetSinusPeriods(nullwerte, quadsum, 1)
@@ -1161,10 +1161,10 @@ Friend Class MainForm
                 ' Filterkurve zeichnen Blau
                 pen.Color = Color.Blue
                 lx = RANDL
-                ly = hnull - zweipeaks(0)(0) * hfak
+                ly = hnull - filterkurven(0)(0) * hfak
                 For i = 1 To DataMess.Length - 1
                     x = CInt(Math.Round(DataMess(i).Index / DataPos.Length * (P_S1.Width - RANDL - RANDR), 0)) + RANDL
-                    y = hnull - zweipeaks(0)(i) * hfak
+                    y = hnull - filterkurven(0)(i) * hfak
                     .DrawLine(pen, lx, ly, x, y)
                     lx = x
                     ly = y
@@ -1228,18 +1228,18 @@ Friend Class MainForm
         hnull = hfak * max + RANDO
 
         ' Messkurve zeichnen
-        zweipeaks(1) = GetFilteredCurve(2, filtval)
-        nullwert = GetFirstHighLowInFilteredS(zweipeaks(1), filtval, True)
-        max = GetFirstHighLowInFilteredS(zweipeaks(1), filtval, False)
+        filterkurven(1) = GetFilteredCurve(2, filtval)
+        nullwert = GetFirstHighLowInFilteredS(filterkurven(1), filtval, True)
+        max = GetFirstHighLowInFilteredS(filterkurven(1), filtval, False)
         If nullwert < max Then
-            max = GetLastHighLowInFilteredS(zweipeaks(1), filtval, True)
+            max = GetLastHighLowInFilteredS(filterkurven(1), filtval, True)
         Else
             nullwert = max
-            max = GetLastHighLowInFilteredS(zweipeaks(1), filtval, False)
+            max = GetLastHighLowInFilteredS(filterkurven(1), filtval, False)
         End If
 
-        quadsum = GetNullwertFromFilteredS(zweipeaks(1), nullwert, max)
-        nullwerte = GetNullDurchgaengeInFilteredS(zweipeaks(1), nullwert, max, quadsum)
+        quadsum = GetNullwertFromFilteredS(filterkurven(1), nullwert, max)
+        nullwerte = GetNullDurchgaengeInFilteredS(filterkurven(1), nullwert, max, quadsum)
 
         ' Aufteilen inPeriods
         periods2 = GetSinusPeriods(nullwerte, quadsum, 2)
@@ -1266,10 +1266,10 @@ Friend Class MainForm
                 ' Filterkurve zeichnen Blau
                 pen.Color = Color.Blue
                 lx = RANDL
-                ly = hnull - zweipeaks(1)(0) * hfak
+                ly = hnull - filterkurven(1)(0) * hfak
                 For i = 1 To DataMess.Length - 1
                     x = CInt(Math.Round(DataMess(i).Index / DataPos.Length * (P_S2.Width - RANDL - RANDR), 0)) + RANDL
-                    y = hnull - zweipeaks(1)(i) * hfak
+                    y = hnull - filterkurven(1)(i) * hfak
                     .DrawLine(pen, lx, ly, x, y)
                     lx = x
                     ly = y

@@ -1881,7 +1881,7 @@ Friend Class MainForm
         Dim ende As Integer
         Dim sinq, sinok As Long
         Dim sindelta As Integer
-        Dim prevsource As Long
+        Dim oldsinok As Long
         Dim steigerung() As Integer = New Integer() {2000, 500, 200}
         Dim y As Integer
         Dim start As Integer
@@ -1907,13 +1907,13 @@ Friend Class MainForm
                 ' aufaddieren
                 sinok += sinq
             Next
-            ' prevsource starts above the error, so each search loop runs at least once.
-            prevsource = sinok + 1
+            ' oldsinok starts above the error, so each search loop runs at least once.
+            oldsinok = sinok + 1
 
             ' gleich erstes ok?
-            While sinok < prevsource
+            While sinok < oldsinok
                 ' dann einmal erhöhen
-                prevsource = sinok
+                oldsinok = sinok
                 sinok = 0
                 sindelta += steigerung(0)
                 For x = start To ende
@@ -1929,10 +1929,10 @@ Friend Class MainForm
 
             End While
 
-            prevsource = sinok + 1
-            While sinok < prevsource
+            oldsinok = sinok + 1
+            While sinok < oldsinok
                 ' dann einmal erhöhen
-                prevsource = sinok
+                oldsinok = sinok
                 sinok = 0
                 sindelta -= steigerung(1)
                 For x = start To ende
@@ -1948,10 +1948,10 @@ Friend Class MainForm
 
             End While
 
-            prevsource = sinok + 1
-            While sinok < prevsource
+            oldsinok = sinok + 1
+            While sinok < oldsinok
                 ' dann einmal erhöhen
-                prevsource = sinok
+                oldsinok = sinok
                 sinok = 0
                 sindelta += steigerung(2)
                 For x = start To ende
